@@ -12,6 +12,10 @@ Public Class cls_INIDatei
   ''' pointers, which makes Windows remove the whole section.
   ''' </summary>
   Private Declare Function DeletePrivateProfileSection Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal Section As String, ByVal NoKey As Integer, ByVal NoSetting As Integer, ByVal FileName As String) As Integer
+  ''' <summary>
+  ''' The same call once more: passing 0 for the value sends a null pointer, which makes Windows remove the key.
+  ''' </summary>
+  Private Declare Function DeletePrivateProfileKey Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal Section As String, ByVal Key As String, ByVal NoSetting As Integer, ByVal FileName As String) As Integer
 #End Region
 
   ' "Konstruktor"-Methode
@@ -83,8 +87,8 @@ Public Class cls_INIDatei
 
     Try
       If System.IO.File.Exists(_NameINIDatei) Then
-        ' A null value makes Windows remove the key from the section.
-        Dim Result As Integer = WritePrivateProfileString(Abschnitt, Schluessel, Nothing, _NameINIDatei)
+        ' 0 sends a null value, which makes Windows remove the key from the section.
+        Dim Result As Integer = DeletePrivateProfileKey(Abschnitt, Schluessel, 0, _NameINIDatei)
       End If
     Catch ex As Exception
       MsgBox(ex.Message)
