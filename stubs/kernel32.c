@@ -86,7 +86,7 @@ int GetPrivateProfileStringA(char *section, char *key, char *def,
   char *s = load(file);
   const char *v = def ? def : "";
   long n = strlen(v), chars = 0;
-  Spot p = s ? find(s, section, key) : (Spot){-1, -1, -1, -1, -1, -1, -1};
+  Spot p = find(s ? s : "", section, key);
   if (p.line >= 0) v = s + p.val, n = p.vend - p.val;
   long len = n < size - 1 ? n : size - 1;
   while (len > 0 && len < n && (v[len] & 0xC0) == 0x80) len--;
@@ -110,14 +110,10 @@ int WritePrivateProfileStringA(char *section, char *key, char *value,
   char *text = calloc(1, strlen(section) + (key ? strlen(key) : 0) + (value ? strlen(value) : 0) + 6);
   if (!key) {
     if (p.sec >= 0) cut = p.sec, resume = p.end;
-  } else if (!value) {
-    if (p.line >= 0) cut = p.line, resume = p.next;
-  } else {
-    if (p.line >= 0) cut = p.line, resume = p.next;
-    else if (p.sec >= 0) cut = resume = p.last;
-    else sprintf(text, "[%s]\n", section);
-    sprintf(text + strlen(text), "%s=%s\n", key, value);
-  }
+  } else if (p.line >= 0) cut = p.line, resume = p.next;
+  else if (value && p.sec >= 0) cut = resume = p.last;
+  else if (value) sprintf(text, "[%s]\n", section);
+  if (key && value) sprintf(text + strlen(text), "%s=%s\n", key, value);
   FILE *f = fopen(file, "wb");
   int ok = f != NULL;
   if (ok) {
