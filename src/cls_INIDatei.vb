@@ -75,6 +75,7 @@ Public Class cls_INIDatei
     Try
       If System.IO.File.Exists(_NameINIDatei) Then
         Dim Result As Integer = WritePrivateProfileString(Abschnitt, Schluessel, Wert, _NameINIDatei)
+        If Result = 0 Then Throw New System.ComponentModel.Win32Exception()
       End If
     Catch ex As Exception
       MsgBox(ex.Message)
@@ -113,14 +114,14 @@ Public Class cls_INIDatei
 
     Try
       If System.IO.File.Exists(_NameINIDatei) Then
-        Dim NamePfadZieldatei As String = System.IO.Path.GetDirectoryName(ZielDatei)
+        Dim NamePfadZieldatei As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(ZielDatei))
         If System.IO.Directory.Exists(NamePfadZieldatei) = False Then System.IO.Directory.CreateDirectory(NamePfadZieldatei)
-        ' Copy does not overwrite, so an existing ZielDatei ends in the message box.
+        ' Copy does not overwrite: an existing ZielDatei throws, shown only with FehlermeldungAnzeigen.
         System.IO.File.Copy(_NameINIDatei, ZielDatei)
       End If
 
     Catch ex As Exception
-      MsgBox(ex.Message)
+      If FehlermeldungAnzeigen Then MsgBox(ex.Message)
     End Try
   End Sub
 
@@ -131,7 +132,7 @@ Public Class cls_INIDatei
       If System.IO.File.Exists(_NameINIDatei) Then System.IO.File.Delete(_NameINIDatei)
 
     Catch ex As Exception
-      MsgBox(ex.Message)
+      If FehlermeldungAnzeigen Then MsgBox(ex.Message)
     End Try
   End Sub
 
@@ -143,7 +144,7 @@ Public Class cls_INIDatei
       If _NameINIDatei = Nothing Then Exit Sub
       If System.IO.File.Exists(_NameINIDatei) Then Exit Sub
 
-      Dim NamePfadIniDatei As String = System.IO.Path.GetDirectoryName(_NameINIDatei)
+      Dim NamePfadIniDatei As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(_NameINIDatei))
       If System.IO.Directory.Exists(NamePfadIniDatei) = False Then _
         System.IO.Directory.CreateDirectory(NamePfadIniDatei)
       Dim _INIDatei As IO.StreamWriter = IO.File.CreateText(_NameINIDatei)
@@ -161,7 +162,7 @@ Public Class cls_INIDatei
 
     Try
       If System.IO.File.Exists(NameInIDatei) Then Exit Sub
-      Dim NamePfadIniDatei As String = System.IO.Path.GetDirectoryName(NameInIDatei)
+      Dim NamePfadIniDatei As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(NameInIDatei))
       If System.IO.Directory.Exists(NamePfadIniDatei) = False Then System.IO.Directory.CreateDirectory(NamePfadIniDatei)
       If System.IO.Directory.Exists(NamePfadIniDatei) = True Then System.IO.File.Create(NameInIDatei)
 

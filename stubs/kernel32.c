@@ -5,6 +5,7 @@
 #include <string.h>
 #include <strings.h>
 #include <ctype.h>
+#include <errno.h>
 
 /* Where a section and key stand, as offsets into the file's text, -1 where missing:
    sec the header line, last the end of the section's last non-blank line, end the next header;
@@ -98,13 +99,20 @@ int GetPrivateProfileStringA(char *section, char *key, char *def,
   return chars;
 }
 
+/* kernel32 leaves a Windows error code, which Mono reads from errno: access denied is 5 there. */
+static int fail(void)
+{
+  if (errno == EACCES || errno == EPERM) errno = 5;
+  return 0;
+}
+
 /* Sets key=value in its section, adding key or section where missing; a NULL value removes
    the key's line, a NULL key the whole section. Other lines stay. Nonzero on success. */
 int WritePrivateProfileStringA(char *section, char *key, char *value,
                                const char *file)
 {
   char *s = load(file);
-  if (!s) return 0;
+  if (!s) return fail();
   Spot p = find(s, section, key);
   long cut = strlen(s), resume = cut;
   char *text = calloc(1, strlen(section) + (key ? strlen(key) : 0) + (value ? strlen(value) : 0) + 6);
@@ -126,5 +134,5 @@ int WritePrivateProfileStringA(char *section, char *key, char *value,
   free(text);
   free(s);
   fit(section), fit(key), fit(value);
-  return ok;
+  return ok ? 1 : fail();
 }

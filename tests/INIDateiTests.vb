@@ -15,6 +15,8 @@ Public Class INIDateiTests
     Dim Datei As String = Neu().NameINIDatei
     Assert.True(File.Exists(Datei))
     Assert.Equal(0, New FileInfo(Datei).Length)
+    Directory.SetCurrentDirectory(Ordner)
+    Assert.True(File.Exists(New cls_INIDatei("ohne_ordner.ini").NameINIDatei))
   End Sub
 
   <Fact>
@@ -54,6 +56,9 @@ Public Class INIDateiTests
     Dim Kopie As String = Path.Combine(Ordner, "sicherung", "kopie.ini")
     INI.Do_Backup(Kopie)
     Assert.Equal(File.ReadAllText(INI.NameINIDatei), File.ReadAllText(Kopie))
+    Directory.SetCurrentDirectory(Ordner)
+    INI.Do_Backup("ohne_ordner.ini")
+    Assert.True(File.Exists(Path.Combine(Ordner, "ohne_ordner.ini")))
     INI.Kill_INIDatei()
     Assert.False(File.Exists(INI.NameINIDatei))
   End Sub
