@@ -54,7 +54,6 @@ Public Class cls_INIDatei
         ' are cut, so a BufferSize of 1024 gives at most 1023 characters. If the key is missing,
         ' Standardwert is copied instead.
         Dim WertGesamt As Integer = GetPrivateProfileString(Abschnitt, Schluessel, Standardwert, DescriptionBuffer, BufferSize, _NameINIDatei)
-        Dim WertString As Integer = DescriptionBuffer.IndexOf(Chr(0))
         ' Left drops the space padding and the null after the value.
         Return Left(DescriptionBuffer, WertGesamt)
       Else
