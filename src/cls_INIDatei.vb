@@ -88,7 +88,7 @@ Public Class cls_INIDatei
     Try
       If System.IO.File.Exists(_NameINIDatei) Then
         ' 0 sends a null value, which makes Windows remove the key from the section.
-        Dim Result As Integer = DeletePrivateProfileKey(Abschnitt, Schluessel, 0, _NameINIDatei)
+        DeletePrivateProfileKey(Abschnitt, Schluessel, 0, _NameINIDatei)
       End If
     Catch ex As Exception
       MsgBox(ex.Message)
@@ -100,7 +100,7 @@ Public Class cls_INIDatei
 
     Try
       If System.IO.File.Exists(_NameINIDatei) Then
-        Dim Result As Integer = DeletePrivateProfileSection(Abschnitt, 0, 0, _NameINIDatei)
+        DeletePrivateProfileSection(Abschnitt, 0, 0, _NameINIDatei)
       End If
     Catch ex As Exception
       MsgBox(ex.Message)
