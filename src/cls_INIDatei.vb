@@ -49,13 +49,13 @@ Public Class cls_INIDatei
 
     Try
       If System.IO.File.Exists(_NameINIDatei) Then
-        Dim DescriptionBuffer As String = Space(BufferSize)
+        Dim WertBuffer As String = Space(BufferSize)
         ' The return value counts the characters copied, without the trailing null. Longer values
         ' are cut, so a BufferSize of 1024 gives at most 1023 characters. If the key is missing,
         ' Standardwert is copied instead.
-        Dim WertGesamt As Integer = GetPrivateProfileString(Abschnitt, Schluessel, Standardwert, DescriptionBuffer, BufferSize, _NameINIDatei)
+        Dim WertGesamt As Integer = GetPrivateProfileString(Abschnitt, Schluessel, Standardwert, WertBuffer, BufferSize, _NameINIDatei)
         ' Left drops the space padding and the null after the value.
-        Return Left(DescriptionBuffer, WertGesamt)
+        Return Left(WertBuffer, WertGesamt)
       Else
         ' Without the file, even Standardwert is not returned.
         Return ""
